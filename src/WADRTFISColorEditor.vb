@@ -24,7 +24,7 @@ Public Class WADRTFISColorEditor
     Dim sLco As Boolean = ChecksOff
     fPaintOff = True
     ChecksOff = True
-    WADXMLPrettyPrint.PrettyPrint(iXMLDoc, Me)
+    WADXMLPrettyPrint.FormatXMLInRTFBOX(iXMLDoc, Me)
     MyBase.Select(0, 0)
     ChecksOff = sLco
     fPaintOff = fop

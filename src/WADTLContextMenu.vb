@@ -595,7 +595,7 @@ Public Class WADTLContextMenu
 
     Private Function ReplaceCurrentString(ByVal iTL As WADTLSimpleParseToken, ByVal iReplacement As String) As String
         com.sap.bi.et.common.appl.Log.Debug.Fail("NIY", "")
-        Message.MsgBox("NIY!", MsgBoxStyle.OkOnly, Nothing)
+        wadconst.Message.MsgBox("NIY!", MsgBoxStyle.OkOnly, Nothing)
         Me.ResetContext()
     End Function
 

@@ -38,7 +38,7 @@ Public Class WADXMLToMDITemLocationService
             'Start mit item und command
             hitList = localNav.Select("//*[namespace-uri() = 'http://xml.sap.com/2005/01/bi/wad/bisp']")
         Catch e As Exception
-            Message.MsgBox(e.Message & e.StackTrace & e.Source, MsgBoxStyle.OkOnly, Nothing)
+            wadconst.Message.MsgBox(e.Message & e.StackTrace & e.Source, MsgBoxStyle.OkOnly, Nothing)
         End Try
         While hitList.MoveNext
             Select Case hitList.Current.LocalName
