@@ -28,11 +28,15 @@ Public Class WADMDItemTextNavigator : Inherits wad.ui.Forms.UserControl
   End Sub
 #End Region
 #Region "Navigation"
+  ''' <summary>
+  ''' Moves the choice one entry on or back, nothing past either end; SelectedIndexChanged then
+  ''' raises NavigateTo as for a user's choice.
+  ''' </summary>
   Public Sub GoNext()
-
+    If cmbMDItems.SelectedIndex < cmbMDItems.Items.Count - 1 Then cmbMDItems.SelectedIndex += 1
   End Sub
   Public Sub GoPrev()
-
+    If cmbMDItems.SelectedIndex > 0 Then cmbMDItems.SelectedIndex -= 1
   End Sub
 #End Region
 #Region "Visual Representation of IN Output"

@@ -99,9 +99,10 @@ Friend Class WADTLSimpleParse
                     Dim endparent As WADTLSimpleParseToken
                     Dim endpos As Integer = Parse(iText, iPos + m.Index + m.Length, mymytokn, endparent)
                     ' A different node means the close tag matched an ancestor above the new
-                    ' token. Return at once so the caller keeps unwinding.
-                    If endparent IsNot mymytokn Then
-                        Log.Debug.Assert(mymytokn.IsParent(endparent))
+                    ' token; a token still without a close tag means the text ran out inside it.
+                    ' Return at once so the caller keeps unwinding.
+                    If endparent IsNot mymytokn OrElse mymytokn.TailStart = -1 Then
+                        Log.Debug.Assert(mymytokn.IsParent(endparent) OrElse endparent.IsParent(mymytokn))
                         eParent = endparent
                         Return endpos
                     End If
@@ -164,8 +165,8 @@ Friend Class WADTLSimpleParse
                         iParent.AddChild(mytokn)
                         Dim pendparent As WADTLSimpleParseToken
                         Dim ppendpos As Integer = Parse(iText, iPos + m.Index + m.Length, mytokn, pendparent)
-                        If pendparent IsNot mytokn Then
-                            Log.Debug.Assert(mytokn.IsParent(pendparent))
+                        If pendparent IsNot mytokn OrElse mytokn.TailStart = -1 Then
+                            Log.Debug.Assert(mytokn.IsParent(pendparent) OrElse pendparent.IsParent(mytokn))
                             eParent = pendparent
                             Return ppendpos
                         End If
