@@ -593,9 +593,16 @@ Public Class WADTLContextMenu
     End Function
 
 
+    ''' <summary>
+    ''' Replaces the text that GetCurrentString reads for the token with iReplacement. A Nothing
+    ''' token changes no text. The context is cleared either way.
+    ''' </summary>
     Private Function ReplaceCurrentString(ByVal iTL As WADTLSimpleParseToken, ByVal iReplacement As String) As String
-        com.sap.bi.et.common.appl.Log.Debug.Fail("NIY", "")
-        wadconst.Message.MsgBox("NIY!", MsgBoxStyle.OkOnly, Nothing)
+        If iTL IsNot Nothing Then
+            Dim lStart As Integer = WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(iTL.Startpos)
+            Me.mRTFControl.Select(lStart, WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(iTL.Endpos) - lStart)
+            Me.mRTFControl.SelectedText = iReplacement
+        End If
         Me.ResetContext()
     End Function
 

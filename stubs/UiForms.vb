@@ -14,7 +14,30 @@ Namespace com.sap.bi.et.wad.ui.Forms
   Public Class Label : Inherits System.Windows.Forms.Label : End Class
   Public Class GroupBox : Inherits System.Windows.Forms.GroupBox : End Class
   Public Class ContextMenu : Inherits System.Windows.Forms.ContextMenu : End Class
-  Public Class MenuItem : Inherits System.Windows.Forms.MenuItem : End Class
+  ''' <summary>
+  ''' Setting Index moves the entry to that place in its menu and renumbers the entries, as
+  ''' Windows Forms does; Mono's MenuItem only stores the number.
+  ''' </summary>
+  Public Class MenuItem
+    Inherits System.Windows.Forms.MenuItem
+    Public Shadows Property Index() As Integer
+      Get
+        Return MyBase.Index
+      End Get
+      Set(ByVal value As Integer)
+        If Parent Is Nothing Then
+          MyBase.Index = value
+          Return
+        End If
+        Dim lItems As Menu.MenuItemCollection = Parent.MenuItems
+        lItems.Remove(Me)
+        lItems.Add(value, Me)
+        For lPlace As Integer = 0 To lItems.Count - 1
+          CType(lItems(lPlace), System.Windows.Forms.MenuItem).Index = lPlace
+        Next
+      End Set
+    End Property
+  End Class
   Public Class Timer : Inherits System.Windows.Forms.Timer : End Class
 End Namespace
 

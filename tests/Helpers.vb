@@ -32,7 +32,7 @@ Imports com.sap.bi.et.wad.wadconst
   Public Shared Function RunColor(ByVal iRtf As String, ByVal iText As String) As Color
     Dim lTable() As String = Regex.Match(iRtf, "\\colortbl ?([^}]*)}").Groups(1).Value.Split(";"c)
     Dim lRun As Match = Regex.Match(iRtf, "\\cf(\d+) " & Regex.Escape(iText))
-    Assert.IsTrue(lRun.Success, "no run starts with " & iText)
+    Assert.IsTrue(lRun.Success, iText & " starts no run of " & iRtf)
     Dim lRGB As Match = Regex.Match(lTable(CInt(lRun.Groups(1).Value)), "\\red(\d+)\\green(\d+)\\blue(\d+)")
     Return Color.FromArgb(CInt(lRGB.Groups(1).Value), CInt(lRGB.Groups(2).Value), CInt(lRGB.Groups(3).Value))
   End Function
@@ -45,3 +45,16 @@ Imports com.sap.bi.et.wad.wadconst
     Return iText.Substring(lStart, iText.IndexOf(">", lStart) - lStart + 1)
   End Function
 End Class
+
+Public Module Ui
+  ''' <summary>
+  ''' Runs the message loop for a while, so timers can tick.
+  ''' </summary>
+  Public Sub Pump(ByVal iSeconds As Double)
+    Dim lEnd As Date = Date.Now.AddSeconds(iSeconds)
+    While Date.Now < lEnd
+      Application.DoEvents()
+      Threading.Thread.Sleep(20)
+    End While
+  End Sub
+End Module
