@@ -109,6 +109,7 @@ Partial Public Class WADTagLocatorTest
     End Sub
 
     Private Sub btnColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnColor.Click
+        WADTextColoring.ColorRTF(txtOrig, 0)
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
@@ -117,7 +118,7 @@ Partial Public Class WADTagLocatorTest
         selStartpos = WADTLSimpleParse.OffsetList.OrgPosToCleansedPos(selStartpos)
         Dim token0 As WADTLSimpleParseToken = WADTagLocator.LocateTagToken(selStartpos, WADTLSimpleParse.ParseTreeRoot)
         txtOrig.SelectionStart = WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token0.Startpos)
-        txtOrig.SelectionLength = (token0.Endpos - token0.Startpos)
+        txtOrig.SelectionLength = WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token0.Endpos) - txtOrig.SelectionStart
     End Sub
 
 
