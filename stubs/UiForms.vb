@@ -77,7 +77,7 @@ Namespace com.sap.bi.et.wad.ui.Controls
           e.Graphics.DrawImage(lItem.Image, lX, e.Bounds.Top, e.Bounds.Height, e.Bounds.Height)
           lX += e.Bounds.Height + 2
         End If
-        TextRenderer.DrawText(e.Graphics, lItem.Text, e.Font, New Point(lX, e.Bounds.Top), e.ForeColor)
+        TextRenderer.DrawText(e.Graphics, lItem.Text, e.Font, New Rectangle(lX, e.Bounds.Top, e.Bounds.Right - lX, e.Bounds.Height), e.ForeColor, TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPrefix)
       End If
       e.DrawFocusRectangle()
       MyBase.OnDrawItem(e)
