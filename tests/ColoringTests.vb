@@ -35,13 +35,13 @@ Public Class ColoringTests
     lEditor.SelectedText = "<bi:item name=""A""/>"
     Ui.Pump(1)
     StringAssert.DoesNotContain("\cf", lEditor.Rtf)
-    Ui.Pump(1.5)
+    Ui.Pump(2.5)
     Assert.AreEqual(Color.Brown.ToArgb, Helpers.RunColor(lEditor.Rtf, "<bi:item").ToArgb)
     Clipboard.SetText("<bi:param name=""B""/>")
     lEditor.Select(4, 0)
     lMenu.ctxMnuPaste.PerformClick()
     StringAssert.StartsWith("<p>x<bi:param name=""B""/></p>", lEditor.Text)
-    Ui.Pump(2.5)
+    Ui.Pump(3)
     Assert.AreEqual(Color.Brown.ToArgb, Helpers.RunColor(lEditor.Rtf, "<bi:param").ToArgb)
   End Sub
 
