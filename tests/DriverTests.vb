@@ -1,5 +1,4 @@
 Public Class DriverTests
-  Private Shared ReadOnly mTagList As String = IO.Path.Combine(TestContext.CurrentContext.TestDirectory, "bitaglist.xml")
   Private Shared ReadOnly mOut As String = IO.Path.Combine(TestContext.CurrentContext.TestDirectory, "driver.out")
   Private Shared ReadOnly mTablePath As String = IO.File.ReadAllText(IO.Path.Combine(TestContext.CurrentContext.TestDirectory, "sample.tlp"))
   Private Const cTable As String = "<bi:item type=""ANALYSIS_ITEM"" name=""TABLE_1"">"
@@ -15,14 +14,14 @@ Public Class DriverTests
   ' J9: the page with the marker, then the HTML, item and param tokens at the position.
   <Test> Public Sub ReverseParseReportsTheTokensAtAPosition()
     Dim lPos As Integer = Helpers.SampleText.IndexOf("DATA_PROVIDER_REF")
-    test.WADREVERSEPARSETEST.wadREVERSPARSETEST(Helpers.SamplePath, mOut, lPos, mTagList)
+    test.WADREVERSEPARSETEST.wadREVERSPARSETEST(Helpers.SamplePath, mOut, lPos, Helpers.TagListPath)
     Dim lOut As String = IO.File.ReadAllText(mOut).Replace(vbCr, "")
     StringAssert.StartsWith(Helpers.SampleText.Insert(lPos, "<!HERE!>").Replace(vbCr, ""), lOut)
     StringAssert.Contains("currentHTML: " & vbLf & "nothing", lOut)
     StringAssert.Contains("currentMDItem: " & vbLf & "item/ANALYSIS_ITEM[" & Element(cTable, "</bi:item>") & "][", lOut)
     StringAssert.Contains("currentMDParam: " & vbLf & "param/DATA_PROVIDER_REF[<bi:param name=""DATA_PROVIDER_REF"" value=""DP_1"" />][", lOut)
 
-    test.WADREVERSEPARSETEST.wadREVERSPARSETEST(Helpers.SamplePath, mOut, Helpers.SampleText.IndexOf("See the"), mTagList)
+    test.WADREVERSEPARSETEST.wadREVERSPARSETEST(Helpers.SamplePath, mOut, Helpers.SampleText.IndexOf("See the"), Helpers.TagListPath)
     lOut = IO.File.ReadAllText(mOut).Replace(vbCr, "")
     StringAssert.Contains("currentHTML: " & vbLf & "p/[" & Element("<p>", "</p>") & "][", lOut)
     StringAssert.Contains("currentMDItem: " & vbLf & "nothing", lOut)
@@ -35,8 +34,8 @@ Public Class DriverTests
     Dim lStdOut As IO.TextWriter = Console.Out
     Console.SetOut(lConsole)
     Try
-      test.WADTagLocatorTest.TESTLOCATE(Helpers.SamplePath, mOut, mTablePath, mTagList)
-      test.WADTagLocatorTest.TESTLOCATE(Helpers.SamplePath, mOut, ":html[1|1|]/bi:item[1|1|@id='NONE']", mTagList)
+      test.WADTagLocatorTest.TESTLOCATE(Helpers.SamplePath, mOut, mTablePath, Helpers.TagListPath)
+      test.WADTagLocatorTest.TESTLOCATE(Helpers.SamplePath, mOut, ":html[1|1|]/bi:item[1|1|@id='NONE']", Helpers.TagListPath)
     Finally
       Console.SetOut(lStdOut)
     End Try

@@ -9,10 +9,11 @@ Imports com.sap.bi.et.wad.wadconst
 <SetUpFixture> Public Class Helpers
   Public Shared ReadOnly SamplePath As String = IO.Path.Combine(TestContext.CurrentContext.TestDirectory, "../../../../start/sample.html")
   Public Shared ReadOnly SampleText As String = IO.File.ReadAllText(SamplePath)
+  Public Shared ReadOnly TagListPath As String = IO.Path.Combine(TestContext.CurrentContext.TestDirectory, "bitaglist.xml")
 
   <OneTimeSetUp> Public Sub Init()
     Dim lTagList As New XmlDocument
-    lTagList.Load(IO.Path.Combine(TestContext.CurrentContext.TestDirectory, "bitaglist.xml"))
+    lTagList.Load(TagListPath)
     WADShortNames.InitShortNames(lTagList, BINamespaceManager.xmlnsmgr)
     Registry.CurrentUser.CreateSubKey(com.sap.bi.et.common.BExRegistryServices.cKey & "WAD").SetValue("IndentingSpaces", 2)
   End Sub
