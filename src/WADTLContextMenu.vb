@@ -249,7 +249,7 @@ Public Class WADTLContextMenu
         Dim iData As IDataObject = Clipboard.GetDataObject()
         ' With autoConvert True, clipboard data that can be converted to text also enables
         ' Paste.
-        Me.ctxMnuPaste.Enabled = iData.GetDataPresent(DataFormats.Text, True)
+        Me.ctxMnuPaste.Enabled = iData IsNot Nothing AndAlso iData.GetDataPresent(DataFormats.Text, True)
         ' Cut and Copy need a non-empty selection.
         Me.ctxMnuCut.Enabled = (mRTFControl.SelectionLength > 0)
         Me.ctxMnuCopy.Enabled = (mRTFControl.SelectionLength > 0)
@@ -500,7 +500,7 @@ Public Class WADTLContextMenu
     Private Sub ctxMnuPaste_Select(ByVal sender As Object, ByVal e As System.EventArgs) _
         Handles ctxMnuPaste.Select
         Dim iData As IDataObject = Clipboard.GetDataObject()
-        Me.ctxMnuPaste.Enabled = iData.GetDataPresent(DataFormats.Text, True)
+        Me.ctxMnuPaste.Enabled = iData IsNot Nothing AndAlso iData.GetDataPresent(DataFormats.Text, True)
     End Sub
     Private Sub ctxMnuPaste_Click(ByVal sender As Object, ByVal e As System.EventArgs) _
         Handles ctxMnuPaste.Click

@@ -220,6 +220,7 @@ Friend Class WADTLSimpleParse
         ' cleansed text.
         CleansedText = CleanseCDATA(CleanseComments(iText, OffsetList), OffsetList)
         ParseTreeRoot = New WADTLSimpleParseToken(WADTLSimpleParseToken.cRoot)
+        ParseTreeRoot.mOffsetList = OffsetList
         Dim eParent As WADTLSimpleParseToken
         Dim pos As Integer = 0
         While pos < CleansedText.Length

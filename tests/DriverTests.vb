@@ -26,6 +26,11 @@ Public Class DriverTests
     StringAssert.Contains("currentHTML: " & vbLf & "p/[" & Element("<p>", "</p>") & "][", lOut)
     StringAssert.Contains("currentMDItem: " & vbLf & "nothing", lOut)
     StringAssert.Contains("currentMDParam: " & vbLf & "nothing", lOut)
+
+    test.WADREVERSEPARSETEST.wadREVERSPARSETEST(Helpers.SamplePath, mOut, 5, Helpers.TagListPath)
+    lOut = IO.File.ReadAllText(mOut).Replace(vbCr, "")
+    StringAssert.Contains("currentHTML: " & vbLf & "!root/[" & Helpers.SampleText.Replace(vbCr, "") & "][" & Helpers.SampleText.Length & ",0]", lOut)
+    StringAssert.EndsWith("currentMDItem: " & vbLf & "nothing" & vbLf & "currentMDParam: " & vbLf & "nothing", lOut)
   End Sub
 
   ' J10: the parse tree goes to the file; the located tag and the marked page to standard output.

@@ -46,6 +46,15 @@ Public Class MenuTests
     Assert.AreEqual({"Item Edit", "Item Info", "Param Docu", "HTML Info", "NewCommand Docu"}, lRaised)
   End Sub
 
+  ' An empty clipboard disables Paste, on opening and on hovering, and the menu still opens.
+  <Test> Public Sub PopupWithAnEmptyClipboardDisablesPaste()
+    Clipboard.Clear()
+    Assert.AreEqual({"Cut", "Copy", "Paste", "-", "Edit T"}, Popup("ROW"))
+    Assert.IsFalse(mMenu.ctxMnuPaste.Enabled)
+    mMenu.ctxMnuPaste.PerformSelect()
+    Assert.IsFalse(mMenu.ctxMnuPaste.Enabled)
+  End Sub
+
   ' J8: each kind of tag around the caret is found and selected past the comment; the item's text
   ' is read and replaced.
   <Test> Public Sub IdentifyContextSelectsAndReplacesTheTag()
