@@ -599,8 +599,7 @@ Public Class WADTLContextMenu
     ''' </summary>
     Private Function ReplaceCurrentString(ByVal iTL As WADTLSimpleParseToken, ByVal iReplacement As String) As String
         If iTL IsNot Nothing Then
-            Dim lStart As Integer = WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(iTL.Startpos)
-            Me.mRTFControl.Select(lStart, WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(iTL.Endpos) - lStart)
+            Me.mRTFControl.Select(iTL.TrueStartPos, iTL.TrueEndPos - iTL.TrueStartPos)
             Me.mRTFControl.SelectedText = iReplacement
         End If
         Me.ResetContext()

@@ -118,7 +118,7 @@ Partial Public Class WADTagLocatorTest
         selStartpos = WADTLSimpleParse.OffsetList.OrgPosToCleansedPos(selStartpos)
         Dim token0 As WADTLSimpleParseToken = WADTagLocator.LocateTagToken(selStartpos, WADTLSimpleParse.ParseTreeRoot)
         txtOrig.SelectionStart = WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token0.Startpos)
-        txtOrig.SelectionLength = WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token0.Endpos) - txtOrig.SelectionStart
+        txtOrig.SelectionLength = token0.TrueEndPos - txtOrig.SelectionStart
     End Sub
 
 
