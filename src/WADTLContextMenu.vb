@@ -319,7 +319,7 @@ Public Class WADTLContextMenu
         Dim iToken As WADTLSimpleParseToken
         iToken = WADTagLocator.LocateTagToken(lpos, WADTLSimpleParse.ParseTreeRoot)
         ' find html-Token as base for everything
-        If iToken.Prefix <> "bi" Then
+        If iToken IsNot Nothing AndAlso iToken.Prefix <> "bi" Then
             Me.currentHTML = iToken
         End If
         While Not iToken Is Nothing AndAlso iToken.Prefix <> "bi"

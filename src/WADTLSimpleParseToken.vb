@@ -136,7 +136,7 @@ Friend Class WADTLSimpleParse
                         Found = True
                     Else
                         eParent = Anchor
-                        Return iPos + m.Length
+                        Return iPos + m.Length - 1
                     End If
                 End If
             End If
@@ -705,9 +705,9 @@ Public Class WADTLSimpleParseToken
     End Function
 
     Friend Function GetViaNthChild(iTLToken As WADTLToken) As WADTLSimpleParseToken
-        ' NoChild counts from 1 over all children, whatever their names, and must be at least
-        ' 1 for the index NoChild - 1.
-        If Children IsNot Nothing AndAlso Children.Count >= iTLToken.NoChild Then
+        ' NoChild counts from 1 over all children, whatever their names. A NoChild of 0, as an
+        ' empty count gives, matches no child.
+        If Children IsNot Nothing AndAlso Children.Count >= iTLToken.NoChild AndAlso iTLToken.NoChild >= 1 Then
             Dim child As WADTLSimpleParseToken = CType(Children(iTLToken.NoChild - 1), WADTLSimpleParseToken)
             If child.Prefix = iTLToken.Prefix AndAlso child.TagName = iTLToken.Localname Then
                 If child.isMatch(iTLToken) Then

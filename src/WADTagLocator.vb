@@ -33,6 +33,7 @@ Public Class WADTagLocator
     iTLPath = iTLPath.Trim
     Dim pstr As WADTLToken
     pstr = ParseTLPath(iTLPath)
+    If pstr Is Nothing Then Return Nothing
     Return WADTLStrategy1.GetToken(pstr, iParseTree)
   End Function
   ''' <summary>
@@ -81,10 +82,9 @@ Public Class WADTagLocator
     Dim tok As New WADTLToken
     tok.Prefix = bm.Groups(2).Value
     tok.Localname = bm.Groups(3).Value
-    ' Both counts must hold digits, because Integer.Parse throws FormatException on an empty
-    ' group.
-    tok.NoChild = Integer.Parse(bm.Groups(5).Value)
-    tok.NoSibling = Integer.Parse(bm.Groups(4).Value)
+    ' An empty count is read as 0, which no child or sibling matches.
+    Integer.TryParse(bm.Groups(5).Value, tok.NoChild)
+    Integer.TryParse(bm.Groups(4).Value, tok.NoSibling)
     tok.ID = bm.Groups(7).Value
     ' @name wins over @type when both are given.
     If bm.Groups(9).Value <> String.Empty Then
@@ -95,6 +95,7 @@ Public Class WADTagLocator
 
     If Not sTP2 Is Nothing Then
       tok.next = ParseTLPath(sTP2)
+      If tok.next Is Nothing Then Return Nothing
       tok.next.Parent = tok
     Else
       tok.next = Nothing
@@ -153,7 +154,7 @@ Friend Class WADTLToken
 #Region "Locate text Methods"
   Friend Function LocateViaId(ByVal iText As String) As Boolean
     Log.Debug.Assert(HasID, "No information provided", "")
-    Dim txstr As String = "<" + fullname + "\s+ name=""" & ID & """"
+    Dim txstr As String = "<" + If(Prefix = "", "", Prefix + ":") + Localname + "\s+name=""" & Regex.Escape(ID) & """"
     Dim regexp As Regex = New Regex(txstr)
     Dim tmpmc As MatchCollection
     tmpmc = regexp.Matches(iText, StartPos)
@@ -166,10 +167,10 @@ Friend Class WADTLToken
   End Function
   Friend Function LocateViaStartEqualChild(ByVal iText As String, ByVal iStart As Integer) As Boolean
     Log.Debug.Assert(HasID, "No information provided", "")
-    Dim txstr As String = "<" + fullname + "\s+ name=""" & ID & """"
+    Dim txstr As String = "<" + If(Prefix = "", "", Prefix + ":") + Localname + "\s+name=""" & Regex.Escape(ID) & """"
     Dim regexp As Regex = New Regex(txstr)
     Dim tmpmc As MatchCollection
-    tmpmc = regexp.Matches(iText, StartPos)
+    tmpmc = regexp.Matches(iText, iStart)
     If tmpmc.Count = 1 Then
       FoundPos = tmpmc(0).Index
       Return True
@@ -179,7 +180,7 @@ Friend Class WADTLToken
 #End Region
 #End Region
 #Region "Intraclass Interfaces"
-  Public Function ToString() As String
+  Public Overrides Function ToString() As String
     Return fullname & "[" & NoChild.ToString & "|" & NoSibling.ToString & "]{" & ID & "/" & NameType & "}"
   End Function
 #End Region
@@ -253,7 +254,7 @@ Friend Class WADTLStrategy1
 
   Friend Function BestTokenPos(ByVal iList As Collection, ByVal iTExt As String) As Integer
     Dim i2 As Integer
-    For i2 = iList.Count - 1 To 0 Step -1
+    For i2 = iList.Count To 1 Step -1
       If CType(iList(i2), WADTLToken).HasID AndAlso CType(iList(i2), WADTLToken).LocateViaId(iTExt) Then
         Return i2
       End If

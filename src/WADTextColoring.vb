@@ -152,7 +152,7 @@ Public Class WADTextColoring
         iRXMatch = sRegExCommentTail.Match(iTxt, iStartpos, iColorLen)
         If iRXMatch.Success And iRXMatch.Index < iTxtLast Then
             ColorSelection(iRTF, iRXMatch.Index, iRXMatch.Length, cColorComment)
-            Exit Sub
+            GoTo RestorePaint
         End If
 
         iRXMatch = sRegExComment.Match(iTxt, iStartpos, iColorLen)
@@ -184,6 +184,7 @@ Public Class WADTextColoring
             iRXMatch = iRXMatch.NextMatch()
         End While
 
+RestorePaint:
         Try
             CType(iRTF, WADRTFISColorEditor).fPaintOff = iFPaintOffOld
         Catch ex As Exception

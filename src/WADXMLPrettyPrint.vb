@@ -398,6 +398,7 @@ Public Class WADXMLPrettyPrint
                 swCloseEndTag()
                 ApplyTemplates(ixmlNode, iIndent + cIndentingSpaces)
                 Indent(iIndent)
+                Sc(cf1)
                 sw("</") : sw(ixmlNode.Name) : swCloseEndTag()
                 swVbCRLF()
             Case True

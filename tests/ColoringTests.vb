@@ -59,12 +59,15 @@ Public Class ColoringTests
   End Sub
 
   ' Starting inside a comment, only the comment's tail is coloured as a comment: the tags after it
-  ' are left alone.
+  ' are left alone, and the editor paints again.
   <Test> Public Sub ColorRTFInsideACommentColoursOnlyItsTail()
     Dim lText As String = "<!-- a <bi:x/> -->text<bi:item/>"
     Dim lRtf As String = test.WADREVERSEPARSETEST.TESTTextColoring(lText, 5)
     Assert.AreEqual(Color.DarkGray.ToArgb, Helpers.RunColor(lRtf, "a <bi:x/> -->").ToArgb)
     Assert.AreEqual(Color.Black.ToArgb, Helpers.RunColor(lRtf, "<bi:item/>").ToArgb)
     Assert.AreEqual(Color.Brown.ToArgb, Helpers.RunColor(test.WADREVERSEPARSETEST.TESTTextColoring(lText), "<bi:item").ToArgb)
+    Dim lEditor As New WADRTFISColorEditor With {.Text = lText}
+    WADTextColoring.ColorRTF(lEditor, 5)
+    Assert.IsFalse(lEditor.fPaintOff)
   End Sub
 End Class

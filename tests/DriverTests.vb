@@ -70,11 +70,14 @@ Public Class DriverTests
     lWindow.btnLocate.PerformClick()
     Assert.AreEqual(lText.IndexOf(cTable).ToString, lWindow.txtStartOrig.Text)
     Assert.AreEqual(WADTLSimpleParse.CleansedText.IndexOf(cTable).ToString, lWindow.txtStart.Text)
+    lWindow.txtTLPath.Text = TagLocatorTests.cButtons
+    lWindow.btnLocate.PerformClick()
+    Assert.AreEqual(lText.IndexOf("<bi:item type=""BUTTON_GROUP_ITEM""").ToString, lWindow.txtStartOrig.Text)
 
     lWindow.btnLoadNavigator.PerformClick()
     Assert.AreEqual(5, lWindow.ctlLoadNavigator.cmbMDItems.Items.Count)
-    lWindow.ctlLoadNavigator.cmbMDItems.SelectedIndex = 3
-    Assert.AreEqual(lText.IndexOf("<bi:item type=""BUTTON_GROUP_ITEM""").ToString, lWindow.txtStartOrig.Text)
+    lWindow.ctlLoadNavigator.cmbMDItems.SelectedIndex = 1
+    Assert.AreEqual(lText.IndexOf("<bi:item type=""CONTAINER_ITEM""").ToString, lWindow.txtStartOrig.Text)
 
     lWindow.txtOrig.Select(lText.IndexOf("<body>") + 2, 0)
     lWindow.Button1.PerformClick()
@@ -83,6 +86,13 @@ Public Class DriverTests
 
     lWindow.btnColor.PerformClick()
     Assert.AreEqual(Color.Brown.ToArgb, Helpers.RunColor(lWindow.txtOrig.Rtf, "<bi:data_provider").ToArgb)
+
+    ' RP1 with the caret in a leading comment, before every tag, leaves the caret where it is.
+    lWindow.txtOrig.Text = "<!-- a leading note -->" & lText
+    lWindow.btnLocate.PerformClick()
+    lWindow.txtOrig.Select(1, 0)
+    lWindow.Button1.PerformClick()
+    Assert.AreEqual("1", lWindow.txtSelPos.Text)
     lWindow.Close()
   End Sub
 End Class

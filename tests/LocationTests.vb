@@ -15,7 +15,7 @@ Public Class LocationTests
 End Class
 
 Public Class TagLocatorTests
-  Private Const cButtons As String = ":html[1|1|]/:body[1|2|]/:div[1|2|]/bi:item[2|2|@id='BUTTONS_1']"
+  Friend Const cButtons As String = ":html[1|1|]/:body[1|2|]/:div[1|2|]/bi:item[2|2|@id='BUTTONS_1']"
 
   ' J6: the caret lands on the item's tag in the original text, past the head's CDATA and the comment.
   <Test> Public Sub PositionCursorOnTagSelectsTheTagInTheOriginalText()
@@ -66,12 +66,28 @@ Public Class TagLocatorTests
     Assert.AreSame(Child(lB, 1), WADTagLocator.LocateTagToken(lText.IndexOf("text"), lRoot))
   End Sub
 
-  ' Either quote works, and @name wins over @type.
+  ' Either quote works, @name wins over @type, and empty counts match any child; a path with a step
+  ' that does not parse, first or later, resolves to nothing.
   <Test> Public Sub PathStepsReadQuotesAndPreferName()
     WADTLSimpleParse.BuildTree("<a><bi:param name=""A""/><bi:param name=""B""/></a>")
-    For Each lStep As String In {"bi:param[1|1|@name='B' @type='A']", "bi:param[1|1|@name=""B"" @type=""A""]"}
-      Assert.AreEqual("B", WADTagLocator.LocateTagToken(":a[1|1|]/" & lStep, WADTLSimpleParse.ParseTreeRoot).NonIdAttribute)
+    For Each lStep As String In {":a[1|1|]/bi:param[1|1|@name='B' @type='A']", ":a[1|1|]/bi:param[1|1|@name=""B"" @type=""A""]", ":a[||]/bi:param[||@name='B']"}
+      Assert.AreEqual("B", WADTagLocator.LocateTagToken(lStep, WADTLSimpleParse.ParseTreeRoot).NonIdAttribute)
     Next
+    For Each lPath As String In {"bi:param[1|1|", ":a[1|1|]/", ":a[1|1|]/bi:param"}
+      Assert.IsNull(WADTagLocator.LocateTagToken(lPath, WADTLSimpleParse.ParseTreeRoot))
+    Next
+  End Sub
+
+  ' The text search takes the last step whose ID is named by one tag, with or without a prefix,
+  ' and reads the ID as plain text.
+  <Test> Public Sub BestTokenPosFindsTheLastStepByIdInTheText()
+    Dim lSteps As New Collection
+    lSteps.Add(New WADTLToken With {.Prefix = "bi", .Localname = "item", .ID = "T.1"})
+    lSteps.Add(New WADTLToken With {.Localname = "p", .ID = "Q"})
+    Dim lStrategy As New WADTLStrategy1
+    Assert.AreEqual(2, lStrategy.BestTokenPos(lSteps, "<p name=""Q""/><bi:item name=""T.1""/>"))
+    Assert.AreEqual(1, lStrategy.BestTokenPos(lSteps, "<p name=""R""/><bi:item name=""T.1""/>"))
+    Assert.AreEqual(-1, lStrategy.BestTokenPos(lSteps, "<p name=""R""/><bi:item name=""TX1""/>"))
   End Sub
 
   ' A unique @id anchors the rest of the path; an @id found twice walks the full path; a step that

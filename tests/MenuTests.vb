@@ -44,6 +44,9 @@ Public Class MenuTests
       lEntry.PerformClick()
     Next
     Assert.AreEqual({"Item Edit", "Item Info", "Param Docu", "HTML Info", "NewCommand Docu"}, lRaised)
+
+    mEditor.Text = "<!-- a leading note -->" & cPage
+    Assert.AreEqual({"Cut", "Copy", "Paste"}, Popup("<div"))
   End Sub
 
   ' An empty clipboard disables Paste, on opening and on hovering, and the menu still opens.

@@ -6,7 +6,7 @@ Public Class WADREVERSEPARSETEST
     WADConst.WADShortNames.InitShortNames(libdoc, WADConst.BINamespaceManager.xmlnsmgr)
     Dim sHTML As String = com.sap.bi.et.common.BExFileServices.FileToStringFN(iFileHTML)
     WADTLSimpleParse.BuildTree(sHTML)
-    Dim sw As IO.StreamWriter = New IO.StreamWriter(iFileOut)
+    Using sw As IO.StreamWriter = New IO.StreamWriter(iFileOut)
     ' The output gets the input text with a marker at ipos, so the position under test can be
     ' found; ipos must lie within 0 to the text length or Insert throws.
     sw.WriteLine(sHTML.Insert(ipos, "<!HERE!>"))
@@ -16,6 +16,7 @@ Public Class WADREVERSEPARSETEST
     rivcm.TestReverseParsing(ipos, sHTML, sw)
     sw.Flush()
     sw.Close()
+    End Using
   End Sub
 
   Shared Function TESTTextColoring(ByVal iText As String, Optional ByVal iStartpos As Integer = -1, Optional ByVal iEndpos As Integer = -1) As String

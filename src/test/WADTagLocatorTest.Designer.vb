@@ -197,7 +197,6 @@ Partial Public Class WADTagLocatorTest
         Me.Panel2.Controls.Add(Me.txtEnd)
         Me.Panel2.Controls.Add(Me.txtStart)
         Me.Panel2.Controls.Add(Me.btnLocate)
-        Me.Controls.Add(Me.GroupBox1)
         Me.Panel2.Dock = System.Windows.Forms.DockStyle.Bottom
         Me.Panel2.Location = New System.Drawing.Point(0, 523)
         Me.Panel2.Name = "Panel2"
@@ -364,6 +363,7 @@ Partial Public Class WADTagLocatorTest
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.ClientSize = New System.Drawing.Size(792, 573)
         Me.Controls.Add(Me.Panel1)
+        Me.Controls.Add(Me.GroupBox1)
         Me.Controls.Add(Me.txtFN)
         Me.Controls.Add(Me.txtFNTLPath)
         Me.Controls.Add(Me.txtTLPath)

@@ -82,8 +82,9 @@ Partial Public Class WADTagLocatorTest
 
 
     Private Sub btnLocate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLocate.Click
+        Dim sTL As String = txtTLPath.Text
         Reload(txtOrig.Text)
-        FindToken(txtTLPath.Text)
+        FindToken(sTL)
     End Sub
     Private Sub FindToken(ByVal iTL As String)
         ' The editor text is reparsed first, because the parser's tree, cleansed text and offset
@@ -117,6 +118,7 @@ Partial Public Class WADTagLocatorTest
 
         selStartpos = WADTLSimpleParse.OffsetList.OrgPosToCleansedPos(selStartpos)
         Dim token0 As WADTLSimpleParseToken = WADTagLocator.LocateTagToken(selStartpos, WADTLSimpleParse.ParseTreeRoot)
+        If token0 Is Nothing Then Return
         txtOrig.SelectionStart = WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token0.Startpos)
         txtOrig.SelectionLength = token0.TrueEndPos - txtOrig.SelectionStart
     End Sub
@@ -154,7 +156,7 @@ Partial Public Class WADTagLocatorTest
         Dim token0 As WADTLSimpleParseToken = WADTagLocator.LocateTagToken(selStartpos, WADTLSimpleParse.ParseTreeRoot)
         ' The caret snaps to the start of the tag under it, so the Select handlers and the
         ' Properties text start from that tag rather than from the click point.
-        txtOrig.SelectionStart = WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token0.Startpos)
+        If token0 IsNot Nothing Then txtOrig.SelectionStart = WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token0.Startpos)
 
         ' Climbs to the nearest ancestor with the bi prefix. If there is none, both current tokens
         ' stay Nothing and every item and param menu entry is disabled.
