@@ -94,15 +94,15 @@ Friend Class WADTLSimpleParse
             If Not Found Then
                 m = Regex.Match(iText.Substring(iPos), "^<(([A-Za-z0-9_]+):)?([A-Za-z0-9_]+)[^<>]*>")
                 If m.Success Then
-                    Dim mymytokn As WADTLSimpleParseToken = New WADTLSimpleParseToken(OffsetList, iParent, m.Groups(2).Value, m.Groups(3).Value, WADTLSimpleParseToken.WADTLTokenType.Opened, m.Index + iPos, m.Index + iPos + m.Length)
-                    iParent.AddChild(mymytokn)
+                    Dim lOpenToken As WADTLSimpleParseToken = New WADTLSimpleParseToken(OffsetList, iParent, m.Groups(2).Value, m.Groups(3).Value, WADTLSimpleParseToken.WADTLTokenType.Opened, m.Index + iPos, m.Index + iPos + m.Length)
+                    iParent.AddChild(lOpenToken)
                     Dim endparent As WADTLSimpleParseToken
-                    Dim endpos As Integer = Parse(iText, iPos + m.Index + m.Length, mymytokn, endparent)
+                    Dim endpos As Integer = Parse(iText, iPos + m.Index + m.Length, lOpenToken, endparent)
                     ' A different node means the close tag matched an ancestor above the new
                     ' token; a token still without a close tag means the text ran out inside it.
                     ' Return at once so the caller keeps unwinding.
-                    If endparent IsNot mymytokn OrElse mymytokn.TailStart = -1 Then
-                        Log.Debug.Assert(mymytokn.IsParent(endparent) OrElse endparent.IsParent(mymytokn))
+                    If endparent IsNot lOpenToken OrElse lOpenToken.TailStart = -1 Then
+                        Log.Debug.Assert(lOpenToken.IsParent(endparent) OrElse endparent.IsParent(lOpenToken))
                         eParent = endparent
                         Return endpos
                     End If
@@ -161,16 +161,16 @@ Friend Class WADTLSimpleParse
                 If Not Found Then
                     m = Regex.Match(iText.Substring(iPos), "^(([A-Za-z0-9_]+):)?([A-Za-z0-9_]+)[^<>]*>")
                     If m.Success Then
-                        Dim mytokn As WADTLSimpleParseToken = New WADTLSimpleParseToken(OffsetList, iParent, m.Groups(2).Value, m.Groups(3).Value, WADTLSimpleParseToken.WADTLTokenType.Opened, m.Index + iPos, m.Index + iPos + m.Length)
-                        iParent.AddChild(mytokn)
-                        Dim pendparent As WADTLSimpleParseToken
-                        Dim ppendpos As Integer = Parse(iText, iPos + m.Index + m.Length, mytokn, pendparent)
-                        If pendparent IsNot mytokn OrElse mytokn.TailStart = -1 Then
-                            Log.Debug.Assert(mytokn.IsParent(pendparent) OrElse pendparent.IsParent(mytokn))
-                            eParent = pendparent
-                            Return ppendpos
+                        Dim lOpenToken As WADTLSimpleParseToken = New WADTLSimpleParseToken(OffsetList, iParent, m.Groups(2).Value, m.Groups(3).Value, WADTLSimpleParseToken.WADTLTokenType.Opened, m.Index + iPos, m.Index + iPos + m.Length)
+                        iParent.AddChild(lOpenToken)
+                        Dim endparent As WADTLSimpleParseToken
+                        Dim endpos As Integer = Parse(iText, iPos + m.Index + m.Length, lOpenToken, endparent)
+                        If endparent IsNot lOpenToken OrElse lOpenToken.TailStart = -1 Then
+                            Log.Debug.Assert(lOpenToken.IsParent(endparent) OrElse endparent.IsParent(lOpenToken))
+                            eParent = endparent
+                            Return endpos
                         End If
-                        iPos = ppendpos
+                        iPos = endpos
                         Found = True
                     End If
                 End If
@@ -462,7 +462,7 @@ Public Class WADTLSimpleParseToken
         ' Only this token's own text is searched, and "^<[^><]*" keeps the match inside its
         ' first tag. The value must be in matching quotes, made only of letters, digits and
         ' underscores, with no spaces around "="; otherwise Nothing is returned.
-        m = System.Text.RegularExpressions.Regex.Match(iText.Substring(Me.Startpos, Me.Endpos - Me.Startpos), "^<[^><]*\b" & iAttrName & "=(?<quot>(""|'))([A-Z0-9_a-z]+)(\k<quot>)")
+        m = Regex.Match(iText.Substring(Me.Startpos, Me.Endpos - Me.Startpos), "^<[^><]*\b" & iAttrName & "=(?<quot>(""|'))([A-Z0-9_a-z]+)(\k<quot>)")
         If m.Success Then
             ' .NET numbers unnamed groups before named ones, so group 2 is the value, not the
             ' quote.
@@ -504,7 +504,7 @@ Public Class WADTLSimpleParseToken
         End If
     End Sub
 
-    Public Function ToString() As String
+    Public Overrides Function ToString() As String
         Dim lstr As String
         lstr = Prefix & ":" & TagName & "[" & Startpos & "|" & Endpos & "|" & TokenType.ToString() & "]"
         lstr &= "{" & Id & "/" & alternativeTagName & "/} "
@@ -578,26 +578,26 @@ Public Class WADTLSimpleParseToken
     ''' empty id. The "attribute" tag never matches and resets the count to 0.
     ''' </summary>
     Private Function GetUniqueIDedTag(iID As String, iPrefix As String, iTagName As String, ByRef acount As Integer) As WADTLSimpleParseToken
-        Dim iFirstFoundToken As WADTLSimpleParseToken = Nothing
+        Dim lFirstFoundToken As WADTLSimpleParseToken = Nothing
         'Cut out returning attribute
         If iTagName = "attribute" Then
             acount = 0
             Return Nothing
         End If
         If Me.Id = iID AndAlso Me.TagName = iTagName AndAlso Me.Prefix = iPrefix Then
-            iFirstFoundToken = Me
+            lFirstFoundToken = Me
             acount += 1
         End If
         If Children IsNot Nothing Then
             For Each child As WADTLSimpleParseToken In Children
                 Dim lfoundtoken As WADTLSimpleParseToken = child.GetUniqueIDedTag(iID, iPrefix, iTagName, acount)
-                If lfoundtoken IsNot Nothing AndAlso iFirstFoundToken Is Nothing Then
-                    iFirstFoundToken = lfoundtoken
+                If lfoundtoken IsNot Nothing AndAlso lFirstFoundToken Is Nothing Then
+                    lFirstFoundToken = lfoundtoken
                 End If
-                If acount > 1 Then Return iFirstFoundToken
+                If acount > 1 Then Return lFirstFoundToken
             Next
         End If
-        Return iFirstFoundToken
+        Return lFirstFoundToken
     End Function
 
     ''' <summary>
@@ -634,14 +634,14 @@ Public Class WADTLSimpleParseToken
     ''' it stays Nothing when there is none.
     ''' </summary>
     Private Function GetMatchingIDedTags(iID As String, iPrefix As String, iTagName As String, ByRef iArrayList As ArrayList, ByRef acount As Integer) As WADTLSimpleParseToken
-        Dim iFirstFoundToken As WADTLSimpleParseToken = Nothing
+        Dim lFirstFoundToken As WADTLSimpleParseToken = Nothing
         'Cut out returning attribute
         If iTagName = "attribute" Then
             acount = 0
             Return Nothing
         End If
         If Me.Id = iID AndAlso Me.TagName = iTagName AndAlso Me.Prefix = iPrefix Then
-            iFirstFoundToken = Me
+            lFirstFoundToken = Me
             If iArrayList Is Nothing Then
                 iArrayList = New ArrayList(5)
             End If
@@ -652,12 +652,12 @@ Public Class WADTLSimpleParseToken
             Dim ftoken As WADTLSimpleParseToken
             For Each child As WADTLSimpleParseToken In Children
                 ftoken = child.GetMatchingIDedTags(iID, iPrefix, iTagName, iArrayList, acount)
-                If ftoken IsNot Nothing AndAlso iFirstFoundToken Is Nothing Then
-                    iFirstFoundToken = ftoken
+                If ftoken IsNot Nothing AndAlso lFirstFoundToken Is Nothing Then
+                    lFirstFoundToken = ftoken
                 End If
             Next
         End If
-        Return iFirstFoundToken
+        Return lFirstFoundToken
     End Function
 
     ''' <summary>

@@ -31,10 +31,10 @@ Public Class WADTagLocator
 
   Public Shared Function LocateTagToken(ByVal iTLPath As String, ByVal iParseTree As WADTLSimpleParseToken) As WADTLSimpleParseToken
     iTLPath = iTLPath.Trim
-    Dim pstr As WADTLToken
-    pstr = ParseTLPath(iTLPath)
-    If pstr Is Nothing Then Return Nothing
-    Return WADTLStrategy1.GetToken(pstr, iParseTree)
+    Dim lPath As WADTLToken
+    lPath = ParseTLPath(iTLPath)
+    If lPath Is Nothing Then Return Nothing
+    Return WADTLStrategy1.GetToken(lPath, iParseTree)
   End Function
   ''' <summary>
   ''' Descends to the deepest token whose inclusive range holds the position. A position past the
@@ -229,9 +229,6 @@ Friend Class WADTLStrategy2
     If loopTL.next Is Nothing Then
       Return Nothing
     End If
-    If loopTL.next Is Nothing Then
-      Return Nothing
-    End If
     Return GetToken(loopTL.next, loopPT)
   End Function
 End Class
@@ -242,7 +239,7 @@ Friend Class WADTLStrategy1
     Dim tlt As WADTLToken = iTLPath.GetLowestIDed()
     If Not tlt Is Nothing Then
       Dim idTagToken As WADTLSimpleParseToken = iParseTree.GetUniqueIDedTag(tlt)
-      If idTagToken Is Nothing = False Then
+      If idTagToken IsNot Nothing Then
         Return WADTLStrategy2.GetToken(tlt.next, idTagToken)
       End If
     End If
