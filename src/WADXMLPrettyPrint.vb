@@ -25,20 +25,15 @@ Public Class WADXMLPrettyPrint
     End Sub
 
     Shared Sub FormatXMLInRTFBOX(ByVal iXMLDoc As XmlDocument, ByVal iRTFControl As Windows.Forms.RichTextBox)
-        Dim lXWLPRTFF As New WADXMLPrettyPrint
-        Dim lXWLPRTFFStart As Long = DateTime.Now.Ticks
+        Dim lPrinter As New WADXMLPrettyPrint
         ' Top-level children start at indent 0, so each top-level element gets the namespace block
         ' from InsertNSP.
-        lXWLPRTFF.ApplyTemplates(iXMLDoc, 0)
-        Dim lXWLPRTFFAfterPrettyPrint As Long = DateTime.Now.Ticks
-        Dim XMLAsString As String = lXWLPRTFF.mSW.GetStringBuilder.ToString
+        lPrinter.ApplyTemplates(iXMLDoc, 0)
         ' The text must be in the control before painting, because PaintControl selects ranges by
         ' the offsets recorded in the builder.
-        iRTFControl.Text = XMLAsString
-        lXWLPRTFF.CleanseQueue()
-        Dim lXWLPRTFFAfterCleanseQueue As Long = DateTime.Now.Ticks
-        lXWLPRTFF.PaintControl(iRTFControl)
-        Dim lXWLPRTFFAfterPaint As Long = DateTime.Now.Ticks
+        iRTFControl.Text = lPrinter.mSW.GetStringBuilder.ToString
+        lPrinter.CleanseQueue()
+        lPrinter.PaintControl(iRTFControl)
         iRTFControl.Visible = True
     End Sub
 
@@ -88,7 +83,7 @@ Public Class WADXMLPrettyPrint
         End While
         'remain:
         If lLastPos < lTextAsString.Length Then
-            iControl.Select(lLastPos, lTextAsString.Length - lLastPos - 0)
+            iControl.Select(lLastPos, lTextAsString.Length - lLastPos)
             iControl.SelectionColor = GetColor(lLastColor)
         End If
         iControl.HideSelection = lHideSelection
@@ -134,17 +129,17 @@ Public Class WADXMLPrettyPrint
     ''' character, which keeps the builder offsets used by PaintControl aligned with the control's
     ''' text.
     ''' </summary>
-    Private lvbCRLF As String = Chr(13)
-    Private Const cf1 As Byte = 1
-    Private Const cf2 As Byte = 2
-    Private Const cf3 As Byte = 3
+    Private mLineBreak As String = Chr(13)
+    Private Const cfMarkup As Byte = 1
+    Private Const cfAttrName As Byte = 2
+    Private Const cfAttrValue As Byte = 3
     Private Const cf4 As Byte = 4
-    Private Const cf5 As Byte = 5
-    Private Const cf6 As Byte = 6
-    Private Const cf7 As Byte = 7
+    Private Const cfBITag As Byte = 5
+    Private Const cfText As Byte = 6
+    Private Const cfComment As Byte = 7
     Private Const cf8 As Byte = 8
-    Private Const cf9 As Byte = 9
-    Private Const cf33 As Byte = 33
+    Private Const cfNamespaces As Byte = 9
+    Private Const cfLinkValue As Byte = 33
 
     Private mColorPos As New Queue(500)
 
@@ -184,7 +179,7 @@ Public Class WADXMLPrettyPrint
             Case "http://xml.sap.com/2005/01/bi/wad/bisp"
                 OutputBIElement(iXMLNode, iIndent)
             Case Else
-                OutputOtherELement(iXMLNode, iIndent)
+                OutputOtherElement(iXMLNode, iIndent)
         End Select
     End Sub
 
@@ -201,17 +196,17 @@ Public Class WADXMLPrettyPrint
     ''' </summary>
     Private Sub OutputBIElement(ByVal iXMLNode As XmlElement, ByVal iIndent As Int32, ByVal iTOUpper As Boolean)
         Indent(iIndent)
-        Sc(cf5)
+        Sc(cfBITag)
         sw("<bi:" & iXMLNode.LocalName)
         sw(" ")
         If iXMLNode.HasAttribute("name") Then
-            Sc(cf2) : sw("name") : Sc(cf1) : sw("=""") : Sc(cf3)
+            Sc(cfAttrName) : sw("name") : Sc(cfMarkup) : sw("=""") : Sc(cfAttrValue)
             If iTOUpper Then
                 sw(AsAttribute(iXMLNode.GetAttribute("name").ToUpper))
             Else
                 sw(AsAttribute(iXMLNode.GetAttribute("name")))
             End If
-            Sc(cf1) : sw(""" ")
+            Sc(cfMarkup) : sw(""" ")
         End If
         Dim lXMLAttribute As XmlAttribute
         For Each lXMLAttribute In iXMLNode.Attributes
@@ -222,18 +217,18 @@ Public Class WADXMLPrettyPrint
                     ' Declarations of the three standard namespaces are dropped here; at indent 0
                     ' InsertNSP writes all three.
                     If Not isStandardNSP(lXMLAttribute.Value) Then
-                        Sc(cf2) : sw(lXMLAttribute.Name) : Sc(cf1) : sw("=""") : Sc(cf3)
+                        Sc(cfAttrName) : sw(lXMLAttribute.Name) : Sc(cfMarkup) : sw("=""") : Sc(cfAttrValue)
                         sw(AsAttribute(lXMLAttribute.Value))
-                        Sc(cf1) : sw(""""c) : sw(" "c)
+                        Sc(cfMarkup) : sw(""""c) : sw(" "c)
                     End If
                 Case Else
-                    Sc(cf2) : sw(lXMLAttribute.Name) : Sc(cf1) : sw("=""") : Sc(cf3)
+                    Sc(cfAttrName) : sw(lXMLAttribute.Name) : Sc(cfMarkup) : sw("=""") : Sc(cfAttrValue)
                     sw(AsAttribute(lXMLAttribute.Value))
-                    Sc(cf1) : sw(""" ")
+                    Sc(cfMarkup) : sw(""" ")
             End Select
         Next
         'close:
-        Sc(cf5)
+        Sc(cfBITag)
         If iIndent = 0 Then
             InsertNSP()
         End If
@@ -242,22 +237,22 @@ Public Class WADXMLPrettyPrint
             ' A sole text or comment child stays on the tag's line, with no line break and no
             ' indent before the closing tag.
             If Not HasOnlyOneNode(iXMLNode) Then
-                swVbCRLF()
+                swLineBreak()
             End If
             ApplyTemplates(iXMLNode, iIndent + cIndentingSpaces)
             If Not HasOnlyOneNode(iXMLNode) Then
                 Indent(iIndent)
             End If
-            Sc(cf5)
-            sw("</bi:" & iXMLNode.LocalName & ">" & lvbCRLF)
+            Sc(cfBITag)
+            sw("</bi:" & iXMLNode.LocalName & ">" & mLineBreak)
         Else
-            sw("/>" & lvbCRLF)
+            sw("/>" & mLineBreak)
         End If
     End Sub
     Private Sub InsertNSP()
-        Sc(cf9)
+        Sc(cfNamespaces)
         sw(" xmlns=""http://www.w3.org/TR/REC-html40"" xmlns:bi=""http://xml.sap.com/2005/01/bi/wad/bisp"" xmlns:jsp=""http://java.sun.com/JSP/Page"" ")
-        Sc(cf1)
+        Sc(cfMarkup)
     End Sub
 
     ''' <summary>
@@ -279,31 +274,31 @@ Public Class WADXMLPrettyPrint
     End Function
 
     ''' <summary>
-    ''' A comment always sits on its own line; swVbCRLF does not add a second break after one.
+    ''' A comment always sits on its own line; swLineBreak does not add a second break after one.
     ''' </summary>
     Private Sub OutputComment(ByVal iXMLNode As XmlComment, ByVal iIndent As Int32)
-        swVbCRLF()
-        Sc(cf7)
+        swLineBreak()
+        Sc(cfComment)
         sw("<!--") : sw(EscapingServices.HTMLEncode(iXMLNode.Data)) : sw("-->")
-        swVbCRLF()
+        swLineBreak()
     End Sub
 
     Private Sub OutputText(ByVal iXMLNode As XmlText, ByVal iIndent As Int32)
         ' The first text among several children starts on a new line.
         If iXMLNode.ParentNode IsNot Nothing AndAlso iXMLNode.ParentNode.FirstChild Is iXMLNode AndAlso iXMLNode.ParentNode.ChildNodes.Count > 1 Then
-            swVbCRLF()
+            swLineBreak()
         End If
         If iXMLNode.ParentNode Is Nothing OrElse Not HasOnlyOneNode(iXMLNode.ParentNode) Then
             Indent(iIndent)
         End If
-        Sc(cf6)
+        Sc(cfText)
         sw(AsText(EscapingServices.HTMLEncode(iXMLNode.Data)))
         If iXMLNode.ParentNode Is Nothing OrElse Not HasOnlyOneNode(iXMLNode.ParentNode) Then
             If iXMLNode.ParentNode IsNot Nothing AndAlso iXMLNode.ParentNode.LastChild Is iXMLNode Then
-                swVbCRLF()
+                swLineBreak()
             Else
                 If iXMLNode.NextSibling IsNot Nothing Then
-                    swVbCRLF()
+                    swLineBreak()
                 End If
             End If
         End If
@@ -332,37 +327,37 @@ Public Class WADXMLPrettyPrint
     ''' <summary>
     ''' Same layout as bi elements, but the qualified name and all attributes are written unchanged.
     ''' </summary>
-    Private Sub OutputOtherELement(ByVal ixmlNode As XmlElement, ByVal iIndent As Int32)
+    Private Sub OutputOtherElement(ByVal ixmlNode As XmlElement, ByVal iIndent As Int32)
         Select Case True
             ' After a jsp:expression sibling the element gets no indent.
             Case PrecedingSiblingTest(ixmlNode, "jsp", "expression")
             Case Else
                 Indent(iIndent)
         End Select
-        Sc(cf1) : sw("<") : sw(ixmlNode.Name) : sw(" ")
+        Sc(cfMarkup) : sw("<") : sw(ixmlNode.Name) : sw(" ")
         'attributes
         Dim lXMLAttribute As XmlAttribute
         For Each lXMLAttribute In ixmlNode.Attributes
             Select Case True
                 Case lXMLAttribute.Name = "xmlns" Or lXMLAttribute.Prefix = "xmlns"
                     If Not isStandardNSP(lXMLAttribute.Value) Then
-                        Sc(cf2) : sw(lXMLAttribute.Name) : Sc(cf1) : sw("=""") : Sc(cf3)
+                        Sc(cfAttrName) : sw(lXMLAttribute.Name) : Sc(cfMarkup) : sw("=""") : Sc(cfAttrValue)
                         sw(AsAttribute(lXMLAttribute.Value))
-                        Sc(cf1) : sw(""""c) : sw(" "c)
+                        Sc(cfMarkup) : sw(""""c) : sw(" "c)
                     End If
                 Case lXMLAttribute.Name = "href" Or lXMLAttribute.Name = "src"
-                    Sc(cf2) : sw(lXMLAttribute.Name) : Sc(cf1) : sw("=""") : Sc(cf33)
+                    Sc(cfAttrName) : sw(lXMLAttribute.Name) : Sc(cfMarkup) : sw("=""") : Sc(cfLinkValue)
                     sw(AsAttribute(lXMLAttribute.Value))
-                    Sc(cf1) : sw(""""c) : sw(" "c)
+                    Sc(cfMarkup) : sw(""""c) : sw(" "c)
                 Case Else
-                    Sc(cf2) : sw(lXMLAttribute.Name) : Sc(cf1) : sw("=""") : Sc(cf3)
+                    Sc(cfAttrName) : sw(lXMLAttribute.Name) : Sc(cfMarkup) : sw("=""") : Sc(cfAttrValue)
                     sw(AsAttribute(lXMLAttribute.Value))
-                    Sc(cf1) : sw(""""c) : sw(" "c)
+                    Sc(cfMarkup) : sw(""""c) : sw(" "c)
             End Select
         Next
 
         'close
-        Sc(cf1)
+        Sc(cfMarkup)
         If iIndent = 0 Then
             InsertNSP()
         End If
@@ -379,30 +374,30 @@ Public Class WADXMLPrettyPrint
                 If ixmlNode.LastChild IsNot Nothing AndAlso ixmlNode.LastChild.NodeType = XmlNodeType.Comment Then
                     Indent(iIndent)
                 End If
-                Sc(cf1)
+                Sc(cfMarkup)
                 sw("</") : sw(ixmlNode.Name) : swCloseEndTag()
                 ' No break after the closing tag when text follows, so the text stays on the same
                 ' line.
-                If Complex2(ixmlNode) Then
-                    swVbCRLF()
+                If NotFollowedByText(ixmlNode) Then
+                    swLineBreak()
                 End If
-            Case HasChildStar(ixmlNode)
+            Case HasChildElement(ixmlNode)
                 swCloseEndTag()
-                swVbCRLF()
+                swLineBreak()
                 ApplyTemplates(ixmlNode, iIndent + cIndentingSpaces)
                 Indent(iIndent)
-                Sc(cf1)
+                Sc(cfMarkup)
                 sw("</") : sw(ixmlNode.Name) : swCloseEndTag()
-                swVbCRLF()
+                swLineBreak()
             Case HasChildTextOrComment(ixmlNode)
                 swCloseEndTag()
                 ApplyTemplates(ixmlNode, iIndent + cIndentingSpaces)
                 Indent(iIndent)
-                Sc(cf1)
+                Sc(cfMarkup)
                 sw("</") : sw(ixmlNode.Name) : swCloseEndTag()
-                swVbCRLF()
+                swLineBreak()
             Case True
-                sw("/>") : swVbCRLF()
+                sw("/>") : swLineBreak()
         End Select
     End Sub
 
@@ -436,7 +431,7 @@ Public Class WADXMLPrettyPrint
         Return False
     End Function
 
-    Private Function Complex2(ByVal ixmlNode As XmlNode) As Boolean
+    Private Function NotFollowedByText(ByVal ixmlNode As XmlNode) As Boolean
         If ixmlNode.NextSibling Is Nothing OrElse ixmlNode.NextSibling.NodeType <> XmlNodeType.Text Then
             Return True
         Else
@@ -465,7 +460,7 @@ Public Class WADXMLPrettyPrint
         Return False
     End Function
 
-    Private Function HasChildStar(ByVal iXMLNode As XmlNode) As Boolean
+    Private Function HasChildElement(ByVal iXMLNode As XmlNode) As Boolean
         For Each lXMLNode As XmlNode In iXMLNode.ChildNodes
             If lXMLNode.NodeType = XmlNodeType.Element Then
                 Return True
@@ -563,10 +558,10 @@ Public Class WADXMLPrettyPrint
     Private Sub sw(ByVal iStr As Char)
         mSW.Write(iStr)
     End Sub
-    Private Sub swVbCRLF()
+    Private Sub swLineBreak()
         ' Avoids a second line break when the output already ends with one.
-        If Not mSW.ToString.EndsWith(lvbCRLF) Then
-            mSW.Write(lvbCRLF)
+        If Not mSW.ToString.EndsWith(mLineBreak) Then
+            mSW.Write(mLineBreak)
         End If
     End Sub
     Private Sub swCloseEndTag()
