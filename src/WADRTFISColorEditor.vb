@@ -20,14 +20,14 @@ Public Class WADRTFISColorEditor
   Sub SetXMLDocColoredText(ByVal iXMLDoc As Xml.XmlDocument)
     ' Both flags are saved and then restored, so a caller that already turned painting or checks
     ' off keeps that state.
-    Dim fop As Boolean = fPaintOff
-    Dim sLco As Boolean = ChecksOff
+    Dim lPaintOffOld As Boolean = fPaintOff
+    Dim lChecksOffOld As Boolean = ChecksOff
     fPaintOff = True
     ChecksOff = True
     WADXMLPrettyPrint.FormatXMLInRTFBOX(iXMLDoc, Me)
     MyBase.Select(0, 0)
-    ChecksOff = sLco
-    fPaintOff = fop
+    ChecksOff = lChecksOffOld
+    fPaintOff = lPaintOffOld
   End Sub
 
 #Region "Overrides"

@@ -33,13 +33,13 @@ Public Class WADTextColoring
     End Sub
 
     Private WithEvents mRTF As WADRTFISEditor
-    Private Sub txtOrig_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles mRTF.TextChanged
+    Private Sub mRTF_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles mRTF.TextChanged
         If Coloring Then Exit Sub
         ColorRTFDelta()
     End Sub
 
     Private WithEvents mWADTextManip As WADRTFTextManip
-    Private Sub txtManip_TextChanged(ByVal sender As Object, ByVal e As WADRTFTextManip.WADRTFTextManipEventArgs) Handles mWADTextManip.TextManipulated
+    Private Sub mWADTextManip_TextManipulated(ByVal sender As Object, ByVal e As WADRTFTextManip.WADRTFTextManipEventArgs) Handles mWADTextManip.TextManipulated
         If Coloring Then Exit Sub
         Select Case e.Operation
             Case WADRTFTextManip.WADRTFTextManipEventArgs.ENUMTextManipOperationType.dalTextSet
@@ -80,7 +80,7 @@ Public Class WADTextColoring
     Private WithEvents mTimer As com.sap.bi.et.wad.ui.Forms.Timer
     Private Const cTicksColoring As Integer = 2000
 
-    Private Sub Timer_Elapsed(ByVal iSender As Object, ByVal iElapsed As System.EventArgs) Handles mTimer.Tick
+    Private Sub mTimer_Tick(ByVal iSender As Object, ByVal iElapsed As System.EventArgs) Handles mTimer.Tick
         mTimer.Stop()
         Dim iMinStartpos As Integer = mRTF.Text.Length
         Dim iMaxEndpos As Integer = 0
@@ -119,14 +119,13 @@ Public Class WADTextColoring
     Friend Shared Sub ColorRTF(ByVal iRTF As RichTextBox, ByVal iStartpos As Integer, Optional ByVal iEndpos As Integer = -1)
         Dim iTxt As String = iRTF.Text
         If iEndpos = -1 Then iEndpos = iTxt.Length - iStartpos
-        Dim iTxtLast As Integer = iEndpos
         iRTF.SuspendLayout()
         Dim iRXMatch As Match
         Dim iFPaintOffOld As Boolean
         ' Searching runs 100 characters past the end so that a match starting inside the range can
         ' finish after it. It is clipped to the text length. With start 50 and end 80, the search
         ' covers 130 characters from 50.
-        Dim iColorLen As Integer = iTxtLast - iStartpos + 100
+        Dim iColorLen As Integer = iEndpos - iStartpos + 100
         If iStartpos + iColorLen > iTxt.Length Then
             iColorLen = iTxt.Length - iStartpos
         End If
@@ -142,7 +141,7 @@ Public Class WADTextColoring
         ' Text between tags is coloured first, and the comment and tag passes that follow
         ' overwrite any overlap.
         iRXMatch = sRegExText.Match(iTxt, iStartpos, iColorLen)
-        While iRXMatch.Success And iRXMatch.Index < iTxtLast
+        While iRXMatch.Success And iRXMatch.Index < iEndpos
             ColorSelection(iRTF, iRXMatch.Groups(1).Index, iRXMatch.Groups(1).Length, cColorText)
             iRXMatch = iRXMatch.NextMatch()
         End While
@@ -150,19 +149,19 @@ Public Class WADTextColoring
         ' If the range opens inside a comment, that comment tail is coloured and the pass ends.
         ' Tags after it keep their colours.
         iRXMatch = sRegExCommentTail.Match(iTxt, iStartpos, iColorLen)
-        If iRXMatch.Success And iRXMatch.Index < iTxtLast Then
+        If iRXMatch.Success And iRXMatch.Index < iEndpos Then
             ColorSelection(iRTF, iRXMatch.Index, iRXMatch.Length, cColorComment)
             GoTo RestorePaint
         End If
 
         iRXMatch = sRegExComment.Match(iTxt, iStartpos, iColorLen)
-        While iRXMatch.Success And iRXMatch.Index < iTxtLast
+        While iRXMatch.Success And iRXMatch.Index < iEndpos
             ColorSelection(iRTF, iRXMatch.Index, iRXMatch.Length, cColorComment)
             iRXMatch = iRXMatch.NextMatch()
         End While
 
         iRXMatch = sRegExAttribute.Match(iTxt, iStartpos, iColorLen)
-        While iRXMatch.Success And iRXMatch.Index < iTxtLast
+        While iRXMatch.Success And iRXMatch.Index < iEndpos
             If iRXMatch.Groups(2).Value.StartsWith("bi:") Then
                 iColor = cColorTagBI
             ElseIf iRXMatch.Groups(2).Value.StartsWith("jsp:") Then
