@@ -45,7 +45,7 @@ Public Class WADMDItemTextNavigator : Inherits wad.ui.Forms.UserControl
     Dim akey As String
     Dim wloc() As WADXMLToMDITemLocationService.WADMDItemLocation
     wloc = WADXMLToMDITemLocationService.getObjectKeyList(ixmldoc)
-    Dim iitem As String
+    Dim lLabel As String
     ' The key and index of the current selection are saved before the list is cleared, so the same
     ' entry can be selected again after the refill.
     If Not cmbMDItems.SelectedItem Is Nothing Then
@@ -63,12 +63,12 @@ Public Class WADMDItemTextNavigator : Inherits wad.ui.Forms.UserControl
             Dim bImg As Image
             Select Case wl.OBJECTCAT
               Case "command"
-                iitem = "command:" & wl.MDITEMTYPE
+                lLabel = "command:" & wl.MDITEMTYPE
               Case "data_provider", "item"
                 If wl.ID <> String.Empty Then
-                  iitem = wl.ID
+                  lLabel = wl.ID
                 Else
-                  iitem = wl.MDITEMTYPE & ":" & wl.ID
+                  lLabel = wl.MDITEMTYPE & ":" & wl.ID
                 End If
               Case Else
                 Log.Trace.Fail("Unkown Itemcat" & wl.OBJECTCAT, "")
@@ -83,7 +83,7 @@ Public Class WADMDItemTextNavigator : Inherits wad.ui.Forms.UserControl
             Else
               ' The tag location is the item key, the label is the shown text, and DEPTH sets the
               ' indent.
-              .Add(-1, sTagLocation, iitem, bImg, wl.DEPTH)
+              .Add(-1, sTagLocation, lLabel, bImg, wl.DEPTH)
             End If
 
           Catch ex As Xml.XmlException
@@ -159,8 +159,6 @@ Public Class WADMDItemTextNavigator : Inherits wad.ui.Forms.UserControl
     ' The key is the tag location set in UpdateComboBox and becomes TagLocation in the event
     ' arguments.
     Dim lKey As String = CType(cmbMDItems.SelectedItem, BExComboItem).Key
-    mUpdateByMe = True
-    mUpdateByMe = False
     RaiseEvent NavigateTo(Me, New WADMDItemTextNavigatorEventArgs(lKey))
   End Sub
 #End Region

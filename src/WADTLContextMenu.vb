@@ -190,7 +190,7 @@ Public Class WADTLContextMenu
         End If
     End Sub
 
-    Private Sub ctxt1_Popup(ByVal sender As Object, ByVal e As System.EventArgs) _
+    Private Sub ctxtMenu1_Popup(ByVal sender As Object, ByVal e As System.EventArgs) _
         Handles ctxtMenu1.Popup
         ' dynamically enable HTML menu items according to cursor state
 
@@ -299,7 +299,7 @@ Public Class WADTLContextMenu
     ''' Sets currentHTML, currentMDItem and currentMDParam for one position. Any of them may
     ''' stay Nothing.
     ''' </summary>
-    Private Sub FindCurrentToken(ByVal lpos As Integer, ByVal iText As String)
+    Private Sub FindCurrentToken(ByVal iPos As Integer, ByVal iText As String)
         ' set state to current token
         ' itext has to be CleansedString, pos is plain SelectionStart of Textbox
         ' First step: reparse (which should rebuild offset structure)
@@ -314,10 +314,10 @@ Public Class WADTLContextMenu
         Me.currentHTML = Nothing
 
         ' convert pos to cleansed
-        lpos = WADTLSimpleParse.OffsetList.OrgPosToCleansedPos(lpos)
+        iPos = WADTLSimpleParse.OffsetList.OrgPosToCleansedPos(iPos)
         ' proceed
         Dim iToken As WADTLSimpleParseToken
-        iToken = WADTagLocator.LocateTagToken(lpos, WADTLSimpleParse.ParseTreeRoot)
+        iToken = WADTagLocator.LocateTagToken(iPos, WADTLSimpleParse.ParseTreeRoot)
         ' find html-Token as base for everything
         If iToken IsNot Nothing AndAlso iToken.Prefix <> "bi" Then
             Me.currentHTML = iToken
@@ -597,13 +597,13 @@ Public Class WADTLContextMenu
     ''' Replaces the text that GetCurrentString reads for the token with iReplacement. A Nothing
     ''' token changes no text. The context is cleared either way.
     ''' </summary>
-    Private Function ReplaceCurrentString(ByVal iTL As WADTLSimpleParseToken, ByVal iReplacement As String) As String
+    Private Sub ReplaceCurrentString(ByVal iTL As WADTLSimpleParseToken, ByVal iReplacement As String)
         If iTL IsNot Nothing Then
             Me.mRTFControl.Select(iTL.TrueStartPos, iTL.TrueEndPos - iTL.TrueStartPos)
             Me.mRTFControl.SelectedText = iReplacement
         End If
         Me.ResetContext()
-    End Function
+    End Sub
 
 #End Region
 
