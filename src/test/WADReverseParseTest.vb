@@ -12,8 +12,8 @@ Public Class WADREVERSEPARSETEST
     sw.WriteLine(sHTML.Insert(ipos, "<!HERE!>"))
     Dim wadrtf As New WADRTFISColorEditor
     CType(wadrtf, wad.ui.Forms.RichTextBox).Text = sHTML
-    Dim rivcm As New WADTLContextMenu(wadrtf)
-    rivcm.TestReverseParsing(ipos, sHTML, sw)
+    Dim lContextMenu As New WADTLContextMenu(wadrtf)
+    lContextMenu.TestReverseParsing(ipos, sHTML, sw)
     sw.Flush()
     sw.Close()
     End Using

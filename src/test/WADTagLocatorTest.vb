@@ -17,7 +17,7 @@ Partial Public Class WADTagLocatorTest
 
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub WADTagLocatorTest_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Dim xmlDocDatafileSchema As New BExXMLDoc
         xmlDocDatafileSchema.LoadFileFN("bitaglist.xml")
@@ -54,16 +54,16 @@ Partial Public Class WADTagLocatorTest
         WADTLSimpleParse.BuildTree(ltext)
         ' The parse tree goes to its own file. The located result goes to both the console and
         ' standard output.
-        Dim txtTemp1 As IO.TextWriter = New IO.StreamWriter(iFileParseTree)
-        WADTLSimpleParse.Write(txtTemp1)
-        txtTemp1.Flush()
-        txtTemp1.Close()
-        Dim txtTemp2 As IO.TextWriter = New IO.StreamWriter(Console.OpenStandardOutput)
+        Dim lTreeWriter As IO.TextWriter = New IO.StreamWriter(iFileParseTree)
+        WADTLSimpleParse.Write(lTreeWriter)
+        lTreeWriter.Flush()
+        lTreeWriter.Close()
+        Dim lStdOut As IO.TextWriter = New IO.StreamWriter(Console.OpenStandardOutput)
         Dim token As WADTLSimpleParseToken = WADTagLocator.LocateTagToken(iTLPath, WADTLSimpleParse.ParseTreeRoot)
         If token IsNot Nothing Then
             Console.WriteLine("Found: Start=" + token.Startpos.ToString & " End=" + token.Endpos.ToString & "OrigStart=" + WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token.Startpos).ToString + "OrigEnd=" + WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token.Endpos).ToString())
-            txtTemp2.WriteLine("Found: Start=" + token.Startpos.ToString & " End=" + token.Endpos.ToString & "OrigStart=" + WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token.Startpos).ToString + "OrigEnd=" + WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token.Endpos).ToString())
-            token.Write(0, WADTLSimpleParse.CleansedText, txtTemp2)
+            lStdOut.WriteLine("Found: Start=" + token.Startpos.ToString & " End=" + token.Endpos.ToString & "OrigStart=" + WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token.Startpos).ToString + "OrigEnd=" + WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(token.Endpos).ToString())
+            token.Write(0, WADTLSimpleParse.CleansedText, lStdOut)
 
             ' The marker is inserted at the tag's start in the original text, which is why the
             ' cleansed start is mapped first.
@@ -71,10 +71,10 @@ Partial Public Class WADTagLocatorTest
             Console.Write(ltext.Substring(0, s))
             Console.Write("<!!!!!HERE!!!!!>")
             Console.Write(ltext.Substring(s))
-            txtTemp2.Write(ltext.Substring(0, s))
-            txtTemp2.Write("<!!!!!HERE!!!!!>")
-            txtTemp2.Write(ltext.Substring(s))
-            txtTemp2.Flush()
+            lStdOut.Write(ltext.Substring(0, s))
+            lStdOut.Write("<!!!!!HERE!!!!!>")
+            lStdOut.Write(ltext.Substring(s))
+            lStdOut.Flush()
         Else
             Console.WriteLine("Not found")
         End If
@@ -151,7 +151,6 @@ Partial Public Class WADTagLocatorTest
         currentMDParam = Nothing
         Dim selStartpos As Int32 = txtOrig.SelectionStart
 
-        selStartpos = txtOrig.SelectionStart
         selStartpos = WADTLSimpleParse.OffsetList.OrgPosToCleansedPos(selStartpos)
         Dim token0 As WADTLSimpleParseToken = WADTagLocator.LocateTagToken(selStartpos, WADTLSimpleParse.ParseTreeRoot)
         ' The caret snaps to the start of the tag under it, so the Select handlers and the
@@ -168,7 +167,7 @@ Partial Public Class WADTagLocatorTest
         End If
         ' Walks up until an item is found. A param is recorded only if it lies below that item,
         ' because the walk stops at the item. Only the nearest match of each kind is kept.
-        While If(currentMDItem Is Nothing, True, False) AndAlso token0 IsNot Nothing
+        While currentMDItem Is Nothing AndAlso token0 IsNot Nothing
             If token0.Prefix = "bi" Then
                 If currentMDParam Is Nothing Then
                     ' A param matches on either tag name. Items below match on TagName only.
@@ -259,7 +258,7 @@ Partial Public Class WADTagLocatorTest
         ctlLoadNavigator.SetDocument(xmlDocTemp)
     End Sub
 
-    Private Sub ctlLoadNavigator_TextChanged(ByVal sender As Object, ByVal e As WADMDItemTextNavigator.WADMDItemTextNavigatorEventArgs) Handles ctlLoadNavigator.NavigateTo
+    Private Sub ctlLoadNavigator_NavigateTo(ByVal sender As Object, ByVal e As WADMDItemTextNavigator.WADMDItemTextNavigatorEventArgs) Handles ctlLoadNavigator.NavigateTo
         txtTLPath.Text = e.TagLocation
         FindToken(e.TagLocation)
     End Sub
