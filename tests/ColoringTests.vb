@@ -1,5 +1,5 @@
 Public Class ColoringTests
-  ' J3: the tag, an attribute name and its value get their colours.
+  ' The tag, an attribute name and its value get their colours.
   <Test> Public Sub TESTTextColoringColoursBiTagAttributeNameAndValue()
     Dim lRtf As String = test.WADREVERSEPARSETEST.TESTTextColoring("<bi:item name=""TABLE_1"">text</bi:item>")
     Assert.AreEqual(Color.Brown.ToArgb, Helpers.RunColor(lRtf, "<bi:item").ToArgb)
@@ -8,7 +8,7 @@ Public Class ColoringTests
     Assert.AreEqual(Color.Green.ToArgb, Helpers.RunColor(lRtf, "text").ToArgb)
   End Sub
 
-  ' J1: the indented layout (2 spaces: IndentingSpaces from the registry; the default is 4), with
+  ' The indented layout (2 spaces: IndentingSpaces from the registry; the default is 4), with
   ' coloured runs.
   <Test> Public Sub SetXMLDocColoredTextPrettyPrintsAndColours()
     Dim lDoc As New XmlDocument
@@ -27,7 +27,7 @@ Public Class ColoringTests
     Assert.AreEqual(Color.FromArgb(169, 169, 169), Helpers.RunColor(lRtf, "<!-- note -->"))
   End Sub
 
-  ' J2: a typed tag and one pasted through the menu are coloured once the two-second timer ticks.
+  ' A typed tag and one pasted through the menu are coloured once the two-second timer ticks.
   <Test> Public Sub EditsAreRecolouredAfterTheTimer()
     Dim lEditor As New WADRTFISColorEditor With {.Text = "<p>x</p>"}
     Dim lMenu As New WADTLContextMenu(lEditor)

@@ -11,7 +11,7 @@ Public Class DriverTests
     Return Helpers.SampleText.Substring(lStart, Helpers.SampleText.IndexOf(iEndTag, lStart) + iEndTag.Length - lStart)
   End Function
 
-  ' J9: the page with the marker, then the HTML, item and param tokens at the position.
+  ' The page with the marker, then the HTML, item and param tokens at the position.
   <Test> Public Sub ReverseParseReportsTheTokensAtAPosition()
     Dim lPos As Integer = Helpers.SampleText.IndexOf("DATA_PROVIDER_REF")
     test.WADREVERSEPARSETEST.wadREVERSPARSETEST(Helpers.SamplePath, mOut, lPos, Helpers.TagListPath)
@@ -33,7 +33,7 @@ Public Class DriverTests
     StringAssert.EndsWith("currentMDItem: " & vbLf & "nothing" & vbLf & "currentMDParam: " & vbLf & "nothing", lOut)
   End Sub
 
-  ' J10: the parse tree goes to the file; the located tag and the marked page to standard output.
+  ' The parse tree goes to the file; the located tag and the marked page to standard output.
   <Test> Public Sub TestLocateWritesTheTreeAndTheFoundTag()
     Dim lConsole As New IO.StringWriter
     Dim lStdOut As IO.TextWriter = Console.Out
@@ -56,7 +56,7 @@ Public Class DriverTests
     StringAssert.EndsWith(WADTLSimpleParse.OffsetList.DumpToString & Environment.NewLine, lTree)
   End Sub
 
-  ' J11: the window as the start opens it: Load, Locate, LoadNav with a choice, RP1 and Color.
+  ' The window as the start opens it: Load, Locate, LoadNav with a choice, RP1 and Color.
   <Test> Public Sub TestWindowLoadsLocatesNavigatesAndColours()
     Environment.CurrentDirectory = TestContext.CurrentContext.TestDirectory
     Dim lWindow As test.WADTagLocatorTest = Start.CreateWindow("sample.html", "sample.tlp")

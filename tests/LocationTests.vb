@@ -1,5 +1,5 @@
 Public Class LocationTests
-  ' J5: every item, command and data provider with its depth, and a tag location that leads back
+  ' Every item, command and data provider with its depth, and a tag location that leads back
   ' to its own tag.
   <Test> Public Sub GetObjectKeyListListsItemsWithLocationsThatResolve()
     Dim lList() As WADXMLToMDITemLocationService.WADMDItemLocation = WADXMLToMDITemLocationService.getObjectKeyList(Helpers.SampleDoc)
@@ -17,7 +17,7 @@ End Class
 Public Class TagLocatorTests
   Friend Const cButtons As String = ":html[1|1|]/:body[1|2|]/:div[1|2|]/bi:item[2|2|@id='BUTTONS_1']"
 
-  ' J6: the caret lands on the item's tag in the original text, past the head's CDATA and the comment.
+  ' The caret lands on the item's tag in the original text, past the head's CDATA and the comment.
   <Test> Public Sub PositionCursorOnTagSelectsTheTagInTheOriginalText()
     Dim lBox As New RichTextBox With {.Text = Helpers.SampleText}
     Dim lOriginal As Integer = lBox.Text.IndexOf("<bi:item type=""BUTTON_GROUP_ITEM""")

@@ -21,7 +21,7 @@ Public Class MenuTests
     Return mMenu.ctxtMenu1.MenuItems.Cast(Of MenuItem).Where(Function(m) m.Visible).OrderBy(Function(m) m.Index).Select(Function(m) m.Text).ToArray
   End Function
 
-  ' J7: the entries for the tag under the caret, hover selection, Cut/Copy state and the click events.
+  ' The entries for the tag under the caret, hover selection, Cut/Copy state and the click events.
   <Test> Public Sub PopupShowsEntriesForTheTagUnderTheCaret()
     Assert.AreEqual({"Cut", "Copy", "Paste", "-", "Edit T"}, Popup("ROW"))
     Assert.AreEqual("Info for parameter ROW", mMenu.ctxMnuParamInfo.Text)
@@ -58,7 +58,7 @@ Public Class MenuTests
     Assert.IsFalse(mMenu.ctxMnuPaste.Enabled)
   End Sub
 
-  ' J8: each kind of tag around the caret is found and selected past the comment; the item's text
+  ' Each kind of tag around the caret is found and selected past the comment; the item's text
   ' is read and replaced.
   <Test> Public Sub IdentifyContextSelectsAndReplacesTheTag()
     mEditor.Select(cPage.IndexOf("ROW"), 0)

@@ -1,7 +1,7 @@
 Imports com.sap.bi.et.common.BExControls2
 
 Public Class NavigatorTests
-  ' J4: the entries, a choice, GoNext / GoPrev, and a refill that keeps the choice quietly.
+  ' The entries, a choice, GoNext / GoPrev, and a refill that keeps the choice quietly.
   <Test> Public Sub SetDocumentListsEntriesAndChoosingNavigates()
     Dim lNavigator As New WADMDItemTextNavigator
     Dim lRaised As New List(Of String)
