@@ -153,17 +153,7 @@ Friend Class WADTLToken
 #End Region
 #Region "Locate text Methods"
   Friend Function LocateViaId(ByVal iText As String) As Boolean
-    Log.Debug.Assert(HasID, "No information provided", "")
-    Dim txstr As String = "<" + If(Prefix = "", "", Prefix + ":") + Localname + "\s+name=""" & Regex.Escape(ID) & """"
-    Dim regexp As Regex = New Regex(txstr)
-    Dim tmpmc As MatchCollection
-    tmpmc = regexp.Matches(iText, StartPos)
-    ' Only a single match counts. No match or several matches leave FoundPos at its old value.
-    If tmpmc.Count = 1 Then
-      FoundPos = tmpmc(0).Index
-      Return True
-    End If
-    Return False
+    Return LocateViaStartEqualChild(iText, StartPos)
   End Function
   Friend Function LocateViaStartEqualChild(ByVal iText As String, ByVal iStart As Integer) As Boolean
     Log.Debug.Assert(HasID, "No information provided", "")
@@ -171,6 +161,7 @@ Friend Class WADTLToken
     Dim regexp As Regex = New Regex(txstr)
     Dim tmpmc As MatchCollection
     tmpmc = regexp.Matches(iText, iStart)
+    ' Only a single match counts. No match or several matches leave FoundPos at its old value.
     If tmpmc.Count = 1 Then
       FoundPos = tmpmc(0).Index
       Return True
