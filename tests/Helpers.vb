@@ -42,7 +42,7 @@ Imports com.sap.bi.et.wad.wadconst
   ''' The original text from a token's start to the end of its first tag.
   ''' </summary>
   Friend Shared Function TagText(ByVal iText As String, ByVal iToken As WADTLSimpleParseToken) As String
-    Dim lStart As Integer = WADTLSimpleParse.OffsetList.CleansedPosToOrgPos(iToken.Startpos)
+    Dim lStart As Integer = iToken.TrueStartPos
     Return iText.Substring(lStart, iText.IndexOf(">", lStart) - lStart + 1)
   End Function
 End Class

@@ -1,8 +1,8 @@
 Imports System.Reflection
 
 Public Class MenuTests
-  Private Const cPage As String = "<div><!-- note --><bi:item type=""T"" name=""I_1""><bi:param name=""INSTRUCTION""><bi:command type=""C""/></bi:param><bi:param name=""ROW"" value=""1""/></bi:item><p>text</p></div>"
   Private Const cItem As String = "<bi:item type=""T"" name=""I_1""><bi:param name=""INSTRUCTION""><bi:command type=""C""/></bi:param><bi:param name=""ROW"" value=""1""/></bi:item>"
+  Private Const cPage As String = "<div><!-- note -->" & cItem & "<p>text</p></div>"
   Private mEditor As WADRTFISColorEditor
   Private mMenu As WADTLContextMenu
 
